@@ -468,9 +468,9 @@ Public Module ImageProcess
                 MelbeviaCommonCS.UnSafe.ScaleArray(arr1, iscale)
             End If
         End If
-        ' The crop starts at the sum of both borders on each axis, not at the left and top
-        ' borders alone.
-        ConvolutionRectangle = New Rectangle(l_borderright + l_borderleft, l_bordertop + l_borderbottom, Measurement.NbrCols - 1, Measurement.NbrRows - 1)
+        ' The kernel is padded at the origin, so the result is shifted by its centre, the left
+        ' (top) border, on top of the image's own offset: the crop starts at twice that border.
+        ConvolutionRectangle = New Rectangle(l_borderleft + l_borderleft, l_bordertop + l_bordertop, Measurement.NbrCols - 1, Measurement.NbrRows - 1)
         retMeas.Crop(ConvolutionRectangle)
 
         retMeas.CenterCol = Measurement.CenterCol
@@ -533,7 +533,7 @@ Public Module ImageProcess
         End If
         Dim ConvolutionRectangle As Rectangle
 
-        ConvolutionRectangle = New Rectangle(l_borderright + l_borderleft, l_bordertop + l_borderbottom, Measurement.NbrCols - 1, Measurement.NbrRows - 1)
+        ConvolutionRectangle = New Rectangle(l_borderleft + l_borderleft, l_bordertop + l_bordertop, Measurement.NbrCols - 1, Measurement.NbrRows - 1)
         retMeas.Crop(ConvolutionRectangle)
 
         retMeas.CenterCol = Measurement.CenterCol
@@ -599,7 +599,7 @@ Public Module ImageProcess
         End If
         Dim IppDFT1 As New MelbeviaCommonCS.Fourier.ippDFT(imgArr)
 
-        Return Nothing
+        Return IppDFT1.Forward()
     End Function
 
     ''' <summary>
@@ -643,7 +643,7 @@ Public Module ImageProcess
             MelbeviaCommonCS.UnSafe.ScaleArray(arr1, iscale)
         End If
 
-        Dim ConvolutionRectangle = New Rectangle(l_borderright + l_borderleft, l_bordertop + l_borderbottom, Measurement.NbrCols - 1, Measurement.NbrRows - 1)
+        Dim ConvolutionRectangle = New Rectangle(l_borderleft + l_borderleft, l_bordertop + l_bordertop, Measurement.NbrCols - 1, Measurement.NbrRows - 1)
 
         retMeas.Crop(ConvolutionRectangle)
 
