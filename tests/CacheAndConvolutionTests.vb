@@ -12,8 +12,6 @@ Public Class CacheAndConvolutionTests
         Return New GaussianKernelInfo With {.KernelWidth = KernelWidth, .KernelHeight = KernelHeight, .ImageWidth = ImageWidth, .ImageHeight = ImageHeight}
     End Function
 
-    Private Shared ReadOnly Y As MeasurementBase.TristimlusType = MeasurementBase.TristimlusType.Y
-
     <Fact>
     Sub GaussianBlurKeepsSizeSumAndPeak()
         Dim l_Meas As MeasurementF = Measurement(Nothing, Impulse(8, 8, 3, 3, 100), Nothing)

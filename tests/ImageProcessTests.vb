@@ -1,7 +1,5 @@
 Public Class ImageProcessTests
 
-    Private Shared ReadOnly Y As MeasurementBase.TristimlusType = MeasurementBase.TristimlusType.Y
-
     <Fact>
     Sub BoxesForGaussGivesOddWidths()
         Assert.Equal({3, 3, 5}, BoxesForGauss(2, 3))

@@ -1,4 +1,6 @@
 Module TestHelpers
+    Friend ReadOnly Y As MeasurementBase.TristimlusType = MeasurementBase.TristimlusType.Y
+
     Function Measurement(X As Single(,), Y As Single(,), Z As Single(,)) As MeasurementF
         Dim l_Meas As New MeasurementF
         l_Meas.SetTristimulusArrays(X, Y, Z)
