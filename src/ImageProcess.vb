@@ -7,22 +7,25 @@ Imports MelbeviaCommonCS.Fourier
 Public Module ImageProcess
 
     ''' <summary>
-    ''' Cache key for kernel transforms. Equals and GetHashCode use the same four fields, so
-    ''' equal keys always hash alike. The XOR hash makes any reordering of the four values
-    ''' collide, but Equals still tells those keys apart.
+    ''' Cache key for kernel transforms. GetHashCode uses the four sizes and Equals compares
+    ''' them and the kernel's values, so equal keys always hash alike. The XOR hash makes any
+    ''' reordering of the four values, or another kernel of the same size, collide, but Equals
+    ''' still tells those keys apart.
     ''' </summary>
     Public Class GaussianKernelInfo
         Public Property KernelWidth As Integer
         Public Property KernelHeight As Integer
         Public Property ImageWidth As Integer
         Public Property ImageHeight As Integer
+        Public Property Kernel As Single(,)
 
         Public Overrides Function Equals(obj As Object) As Boolean
             Dim kerInfo As GaussianKernelInfo = TryCast(obj, GaussianKernelInfo)
             If kerInfo Is Nothing Then
                 Return False
             Else
-                Return kerInfo.KernelWidth = KernelWidth And kerInfo.KernelHeight = KernelHeight And kerInfo.ImageWidth = ImageWidth And kerInfo.ImageHeight = ImageHeight
+                Return kerInfo.KernelWidth = KernelWidth And kerInfo.KernelHeight = KernelHeight And kerInfo.ImageWidth = ImageWidth And kerInfo.ImageHeight = ImageHeight AndAlso
+                    (kerInfo.Kernel Is Kernel OrElse (kerInfo.Kernel IsNot Nothing AndAlso Kernel IsNot Nothing AndAlso kerInfo.Kernel.Cast(Of Single).SequenceEqual(Kernel.Cast(Of Single))))
             End If
         End Function
 
@@ -34,8 +37,8 @@ Public Module ImageProcess
 
 
     ''' <summary>
-    ''' Kernel transforms keyed by size, with a parallel table of last access times as OADate
-    ''' days. Both tables, and mGuassianDictionarySize, change only under
+    ''' Kernel transforms keyed by size and kernel, with a parallel table of last access times
+    ''' as OADate days. Both tables, and mGuassianDictionarySize, change only under
     ''' GaussianDictionaryLock.
     ''' </summary>
     Private mGaussianFFTDictionary As Dictionary(Of GaussianKernelInfo, MeasurementComplexF) = Nothing
@@ -393,16 +396,16 @@ Public Module ImageProcess
 
             Dim fft1 As MeasurementComplexF = l_MeasBorder.FourierTransform(forwardMethod)
             Dim ffft1 As MeasurementComplexF = Nothing
-            ' The cache key holds only the kernel size and the padded image size, not the
-            ' kernel values. A cached transform is therefore reused for any kernel of the same
-            ' size on an image of the same padded size. ImageWidth takes NbrRows and
-            ' ImageHeight takes NbrCols here, as in the other lookups in this module, and a
-            ' new caller must fill them the same way or its keys will not match.
+            ' The cache key holds the kernel size, a copy of the kernel and the padded image
+            ' size. ImageWidth takes NbrRows and ImageHeight takes NbrCols here, as in the
+            ' other lookups in this module, and a new caller must fill them the same way or its
+            ' keys will not match.
             Dim gaussInfo1 As New GaussianKernelInfo
             gaussInfo1.KernelWidth = l_NbrKerCols
             gaussInfo1.KernelHeight = l_NbrKerRows
             gaussInfo1.ImageWidth = l_MeasBorder.NbrRows
             gaussInfo1.ImageHeight = l_MeasBorder.NbrCols
+            gaussInfo1.Kernel = Kernel.Clone()
             ffft1 = ImageProcess.GetDictionaryFFT(gaussInfo1)
 
             If ffft1 Is Nothing Then
@@ -446,6 +449,7 @@ Public Module ImageProcess
             gaussInfo1.KernelHeight = l_NbrKerRows
             gaussInfo1.ImageWidth = l_MeasBorder.NbrRows
             gaussInfo1.ImageHeight = l_MeasBorder.NbrCols
+            gaussInfo1.Kernel = Kernel.Clone()
             ffft1 = ImageProcess.GetDictionaryFFT(gaussInfo1)
 
             If ffft1 Is Nothing Then
@@ -503,6 +507,7 @@ Public Module ImageProcess
         gaussInfo1.KernelHeight = l_NbrKerRows
         gaussInfo1.ImageWidth = l_MeasBorder.NbrRows
         gaussInfo1.ImageHeight = l_MeasBorder.NbrCols
+        gaussInfo1.Kernel = Kernel.Clone()
 
         If ImageProcess.LookupGaussianKernelFFT = True Then
             fftlookup1 = ImageProcess.GetDictionaryFFT(gaussInfo1)

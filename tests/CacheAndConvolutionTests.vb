@@ -3,13 +3,12 @@ Imports System.Threading
 
 ''' <summary>
 ''' Every test that touches the kernel-transform cache or LookupGaussianKernelFFT, which are
-''' shared state, is in this class. The cache is keyed by sizes alone, so each test uses its own
-''' kernel and padded image sizes.
+''' shared state, is in this class. Each test uses its own kernel and padded image sizes.
 ''' </summary>
 Public Class CacheAndConvolutionTests
 
-    Private Shared Function Key(KernelWidth As Integer, KernelHeight As Integer, ImageWidth As Integer, ImageHeight As Integer) As GaussianKernelInfo
-        Return New GaussianKernelInfo With {.KernelWidth = KernelWidth, .KernelHeight = KernelHeight, .ImageWidth = ImageWidth, .ImageHeight = ImageHeight}
+    Private Shared Function Key(KernelWidth As Integer, KernelHeight As Integer, ImageWidth As Integer, ImageHeight As Integer, Optional Kernel As Single(,) = Nothing) As GaussianKernelInfo
+        Return New GaussianKernelInfo With {.KernelWidth = KernelWidth, .KernelHeight = KernelHeight, .ImageWidth = ImageWidth, .ImageHeight = ImageHeight, .Kernel = Kernel}
     End Function
 
     <Fact>
@@ -71,12 +70,14 @@ Public Class CacheAndConvolutionTests
         Try
             LookupGaussianKernelFFT = False
             AssertArray(Placed(6, 6, 2, 3, l_Kernel), ListConvolveNewLookup(l_Kernel, l_Meas).GetTristimulusArray(Y))
-            Assert.Null(GetDictionaryFFT(Key(3, 5, 10, 8)))
+            Assert.Null(GetDictionaryFFT(Key(3, 5, 10, 8, l_Kernel)))
         Finally
             LookupGaussianKernelFFT = True
         End Try
         AssertArray(Placed(6, 6, 2, 3, l_Kernel), ListConvolveNewLookup(l_Kernel, l_Meas).GetTristimulusArray(Y))
-        Assert.NotNull(GetDictionaryFFT(Key(3, 5, 10, 8)))
+        Assert.NotNull(GetDictionaryFFT(Key(3, 5, 10, 8, l_Kernel)))
+        ' Another kernel of the same size gets its own transform, not the cached one.
+        AssertArray(l_Meas.GetTristimulusArray(Y), ListConvolveNewLookup(Impulse(3, 5, 1, 2), l_Meas).GetTristimulusArray(Y))
     End Sub
 
     <Fact>
@@ -89,6 +90,7 @@ Public Class CacheAndConvolutionTests
             AssertArray(Placed(6, 6, 3, 2, l_Kernel), l_Result.GetTristimulusArray(Y))
             AssertArray(Placed(6, 6, 2, 3, l_Kernel), l_Result.GetTristimulusArray(MeasurementBase.TristimlusType.Z))
         Next
+        AssertArray(l_Meas.GetTristimulusArray(Y), ListConvolveCacheKernelDFT(Impulse(5, 3, 2, 1), l_Meas, Nothing, Nothing).GetTristimulusArray(Y))
     End Sub
 
     <Fact>
