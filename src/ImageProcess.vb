@@ -167,9 +167,9 @@ Public Module ImageProcess
     ''' by it, and with no passes the result would be Nothing.
     ''' </summary>
     Function SmoothGuassianBySmoothJJJ(InputArray As Single(,), KernelSize As Integer, number_averages As Integer) As Single(,)
-        ' sigma is half the kernel size divided by pi (Atan(1) * 4); a KernelSize of 10 gives
-        ' a sigma of about 1.59.
-        Dim sigma As Double = (KernelSize / 2) / (Math.Atan(1) * 4)
+        ' sigma is half the kernel size divided by pi; a KernelSize of 10 gives a sigma of about
+        ' 1.59.
+        Dim sigma As Double = (KernelSize / 2) / Math.PI
         Dim outarray As Single(,) = Nothing
         Dim kernal_widths As List(Of Integer) = BoxesForGauss(sigma, number_averages)
 
