@@ -62,8 +62,7 @@ Public Module ImageProcess
                 If mGaussianFFTDictionary.ContainsKey(g1) Then
                     m = mGaussianFFTDictionary(g1)
                     If mGaussianFFTAccessTimeDictionary.ContainsKey(g1) Then
-                        Dim d_AccessTime As Double = Now.ToOADate()
-                        mGaussianFFTAccessTimeDictionary(g1) = d_AccessTime
+                        mGaussianFFTAccessTimeDictionary(g1) = Now.ToOADate()
                     End If
                 End If
             End If
@@ -151,8 +150,7 @@ Public Module ImageProcess
                     Try
                         mGaussianFFTDictionary.Add(g1, m1)
                         mGuassianDictionarySize += numBytesNewItem
-                        Dim d_AccessTime As Double = Now.ToOADate
-                        mGaussianFFTAccessTimeDictionary.Add(g1, d_AccessTime)
+                        mGaussianFFTAccessTimeDictionary.Add(g1, Now.ToOADate)
                     Catch exx As Exception
 
                     End Try
@@ -225,9 +223,6 @@ Public Module ImageProcess
         Dim widthkernal As Integer = (KernalArray.GetUpperBound(0) + 1)
         Dim heightkernal As Integer = (KernalArray.GetUpperBound(1) + 1)
 
-        Dim KernelWidth As Integer = widthkernal
-        Dim KernelHeight As Integer = heightkernal
-
         Dim outarray(widthimg - 1, heightimg - 1) As Single
 
         Dim pinned_in1 As GCHandle = GCHandle.Alloc(InputArray, System.Runtime.InteropServices.GCHandleType.Pinned)
@@ -239,7 +234,7 @@ Public Module ImageProcess
             Dim ptrConvinput As IntPtr = pinned_in1.AddrOfPinnedObject()
             Dim ptrConvkernal As IntPtr = pinned_kernal1.AddrOfPinnedObject()
 
-            Melbevia.Gpu.CudaInterface.convolutionClampToBorderCPU(ptrConvoutput, ptrConvinput, ptrConvkernal, widthimg, heightimg, widthkernal, heightkernal, KernelHeight, KernelWidth)
+            Melbevia.Gpu.CudaInterface.convolutionClampToBorderCPU(ptrConvoutput, ptrConvinput, ptrConvkernal, widthimg, heightimg, widthkernal, heightkernal, heightkernal, widthkernal)
         Finally
             pinned_in1.Free()
             pinned_out1.Free()
@@ -432,7 +427,7 @@ Public Module ImageProcess
             ' The channels are scaled in parallel because each array is independent. A channel
             ' that comes back Nothing is skipped.
             Parallel.For(0, 3, Sub(Tris As Integer)
-                                   Dim arr1 As Single(,) = retMeas.GetTristimulusArray(CType(Tris, MeasurementBase.TristimlusType))
+                                   Dim arr1 As Single(,) = retMeas.GetTristimulusArray(Tris)
                                    If arr1 IsNot Nothing Then
                                        MelbeviaCommonCS.UnSafe.ScaleArray(arr1, iscale)
                                    End If
@@ -548,8 +543,7 @@ Public Module ImageProcess
     End Function
 
     Function FourierTransfomGPU(m As MeasurementF) As MeasurementComplexF
-        Dim forwardFFTDel As FourierTransform.ForwardFourierTransformDelegate = (New FourierTransform.ForwardFourierTransformDelegate(AddressOf ImageProcess.PerformFFTGPU))
-        Return m.FourierTransform(forwardFFTDel)
+        Return m.FourierTransform(AddressOf ImageProcess.PerformFFTGPU)
     End Function
 
     ''' <summary>
@@ -594,8 +588,7 @@ Public Module ImageProcess
     End Function
 
     Function InverseFourierTransformGPU(m As MeasurementComplexF) As MeasurementF
-        Dim inverseFFTDel As InverseFourierTransform.InverseFourierTransformDelegate = (New InverseFourierTransform.InverseFourierTransformDelegate(AddressOf ImageProcess.PerformInverseFFTGPU))
-        Return m.FourierTransform(inverseFFTDel)
+        Return m.FourierTransform(AddressOf ImageProcess.PerformInverseFFTGPU)
     End Function
 
     Function IppDFTForward(imgArr As Single(,)) As MelbeviaCommonCS.Fourier.ComplexF()
