@@ -105,11 +105,11 @@ Public Module ImageProcess
                 ' counts as 8 MB, so the 256 MB floor holds 32 such entries.
                 Dim numBytesNewItem As ULong = g1.ImageWidth * g1.ImageHeight * 8
                 Dim tempsize As ULong = numBytesNewItem + mGuassianDictionarySize
-                Dim s1 As Boolean = True
+                Dim canStore As Boolean = True
                 If (tempsize > MAX_SIZE) Then
-                    s1 = False
+                    canStore = False
                     ' Evicts the least recently used entries one at a time until the new item
-                    ' fits. If the cache empties first, or anything throws, s1 stays False and
+                    ' fits. If the cache empties first, or anything throws, canStore stays False and
                     ' the new transform is not stored. An item larger than the whole budget is
                     ' therefore never cached.
                     While True
@@ -133,10 +133,10 @@ Public Module ImageProcess
                                 mGuassianDictionarySize -= size
                                 tempsize = numBytesNewItem + mGuassianDictionarySize
                                 If (tempsize <= MAX_SIZE) Then
-                                    s1 = True
+                                    canStore = True
                                     Exit While
                                 End If
-                            Catch YYY As Exception
+                            Catch ex3 As Exception
                                 Exit While
                             End Try
                         Else
@@ -146,7 +146,7 @@ Public Module ImageProcess
                 End If
                 ' An exception while adding is caught and ignored; the caller still has its
                 ' own transform.
-                If s1 = True Then
+                If canStore = True Then
                     Try
                         mGaussianFFTDictionary.Add(g1, m1)
                         mGuassianDictionarySize += numBytesNewItem
